@@ -55,7 +55,7 @@ Public Class AzureGPTUtils
         file.Headers.ContentType = mediatype
         multipartFormData.Add(file, "file", filename)
 
-        Dim client As Http.HttpClient = Utils.GeneralUtils.GetHttpClient(llmConfig)
+        Dim client As Http.HttpClient = GeneralUtils.GetHttpClient(llmConfig)
         ' This two-minute limit is separate from llmConfig.TimeOut, so the blocking wrapper may
         ' give up first.
         client.Timeout = TimeSpan.FromMilliseconds(120000)  ' Set with appropriate timeout for the file size
@@ -71,7 +71,7 @@ Public Class AzureGPTUtils
     End Function
 
     Public Shared Async Function DeleteFileAsync(fileId As String, llmConfig As LLMConfig) As Task(Of String)
-        Dim client As Http.HttpClient = Utils.GeneralUtils.GetHttpClient(llmConfig)
+        Dim client As Http.HttpClient = GeneralUtils.GetHttpClient(llmConfig)
         ' For id "abc" this gives EndPoint & "files/abc?api-version=2024-07-01-preview"; the id is
         ' not URL-encoded.
         Dim postUrl As String = llmConfig.EndPoint + "files/{file_id}".Replace("{file_id}", fileId) + "?api-version=2024-07-01-preview"

@@ -1,10 +1,10 @@
 Public Class PromptFilterObject
-    Dim Dict As Dictionary(Of Threads.Prompts.TypeKeys, String)
+    Dim Dict As Dictionary(Of Prompts.TypeKeys, String)
     Public Sub New()
-        Dict = New Dictionary(Of Threads.Prompts.TypeKeys, String)()
+        Dict = New Dictionary(Of Prompts.TypeKeys, String)()
     End Sub
-    Public Function AddFilter(Type As [Threads].Prompts.TypeKeys, Value As String) As Boolean
-        If Me.Dict Is Nothing Then Dict = New Dictionary(Of [Threads].Prompts.TypeKeys, String)
+    Public Function AddFilter(Type As Prompts.TypeKeys, Value As String) As Boolean
+        If Me.Dict Is Nothing Then Dict = New Dictionary(Of Prompts.TypeKeys, String)
 
         ' A repeated type keeps its first value; the call logs and returns False.
         If Me.Dict.ContainsKey(Type) Then

@@ -1,0 +1,13 @@
+#!/usr/bin/env bash
+# Builds every project, starts the local PostgreSQL that the tests use, and runs all tests.
+set -euo pipefail
+cd "$(dirname "$0")"
+if ! command -v pg_ctlcluster >/dev/null; then
+  apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y postgresql
+fi
+version=$(ls /usr/lib/postgresql | sort -n | tail -1)
+pg_lsclusters -h | grep -q "^$version main" || pg_createcluster "$version" main
+pg_lsclusters -h | grep "^$version main" | grep -q online || pg_ctlcluster "$version" main start
+su postgres -c "psql -qc \"ALTER USER postgres PASSWORD 'postgres'\""
+dotnet build tests
+dotnet test tests --no-build
