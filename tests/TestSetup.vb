@@ -42,4 +42,14 @@ Public Module TestSetup
         Return LLMConfig.CreateLLMConfig("AzureGPT", key, Environment.GetEnvironmentVariable("AZURE_OPENAI_ENDPOINT"),
                                          "asst_test", 30000, "gpt-4o")
     End Function
+
+    ''' <summary>Polls a run as a caller does until it leaves the queue; gives its last status.</summary>
+    Public Async Function WaitForRunAsync(thread As LLMThreadBase, runId As String, config As LLMConfig) As Task(Of String)
+        For attempt = 1 To 50
+            Dim status = Await thread.GetThreadStatusAsync(runId, config)
+            If status <> "queued" AndAlso status <> "in_progress" Then Return status
+            Await Task.Delay(100)
+        Next
+        Return "timed out"
+    End Function
 End Module

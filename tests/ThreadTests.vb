@@ -1,0 +1,69 @@
+Imports System.Net.Http.Headers
+
+Public Class ThreadTests
+    <Fact>
+    Public Sub J1_OpenAIConversation_ReadsTheReplyBack()
+        Dim config = OpenAIConfig()
+        Dim thread = LLMThreadBase.GetAIThread(config)
+        Assert.IsType(Of GPTThread)(thread)
+
+        Assert.True(thread.AddSystemMessage("Antworte kurz.", config))
+        Assert.True(thread.AddUserMessage("Wie heißt die Hauptstadt?", config))
+        Dim runId = thread.RunThread(config)
+        Assert.Equal("completed", WaitForRunAsync(thread, runId, config).Result)
+
+        Dim replyId = thread.GetMessages(config)
+        Assert.Equal("Answer to ""Wie heißt die Hauptstadt?"".", thread.GetMessageByID(replyId, config))
+        Assert.Equal(2, thread.GetLocalMessageIDs().Count)
+        Assert.DoesNotContain(replyId, thread.GetLocalMessageIDs())
+    End Sub
+
+    <Fact>
+    Public Async Function J2_AzureConversation_ReadsTheReplyBack() As Task
+        Dim config = AzureConfig()
+        Dim thread = Await LLMThreadBase.GetAIThreadAsync(config)
+        Assert.IsType(Of AzureGPTThread)(thread)
+
+        Assert.True(Await thread.AddSystemMessageAsync("Antworte kurz.", config))
+        Assert.True(Await thread.AddUserMessageAsync("Was kostet das?", config))
+        Dim runId = Await thread.RunThreadAsync(config)
+        Assert.Equal("completed", Await WaitForRunAsync(thread, runId, config))
+
+        Dim replyId = Await thread.GetMessagesAsync(config)
+        Assert.Equal("Answer to ""Was kostet das?"".", Await thread.GetMessageByIDAsync(replyId, config))
+    End Function
+
+    <Fact>
+    Public Async Function J3_UploadAndDeleteFiles_ForBothProviders() As Task
+        Dim path = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(path, "Rechnung 4711")
+        Dim mediaType = MediaTypeHeaderValue.Parse("text/plain")
+        Dim document As New UploadDocConfig("rechnung.txt", Text.Encoding.UTF8.GetBytes("Rechnung 4711"), "text/plain", UploadPurposes.assistants)
+
+        Dim openAI = OpenAIConfig()
+        Dim fromBytes = Await GeneralUtils.UploadFileAsync(openAI, document)
+        Dim fromPath = OpenAIUtils.UploadFileFromPath(UploadPurposes.assistants, path, mediaType, "rechnung.txt", openAI)
+        Assert.StartsWith("file-", fromBytes)
+        Assert.NotEqual(fromBytes, fromPath)
+        Assert.Equal(True, JObject.Parse(Await GeneralUtils.DeleteFileAsync(openAI, fromBytes))("deleted"))
+        Assert.Equal(True, JObject.Parse(OpenAIUtils.DeleteFile(fromPath, openAI))("deleted"))
+        Assert.Contains("error", OpenAIUtils.DeleteFile(fromPath, openAI))
+
+        Dim azure = AzureConfig()
+        fromBytes = Await GeneralUtils.UploadFileAsync(azure, document)
+        fromPath = AzureGPTUtils.UploadFileFromPath(UploadPurposes.assistants, path, mediaType, "rechnung.txt", azure)
+        Assert.StartsWith("file-", fromPath)
+        Assert.Equal(True, JObject.Parse(Await GeneralUtils.DeleteFileAsync(azure, fromPath))("deleted"))
+        Assert.Equal(True, JObject.Parse(AzureGPTUtils.DeleteFile(fromBytes, azure))("deleted"))
+        Assert.Contains("error", AzureGPTUtils.DeleteFile(fromBytes, azure))
+    End Function
+
+    <Fact>
+    Public Sub WithoutApiKey_TheAddAndTheRunReportFailure()
+        Dim config = OpenAIConfig(key:="")
+        Dim thread = LLMThreadBase.GetAIThread(config)
+
+        Assert.False(thread.AddUserMessage("Hallo?", config))
+        Assert.Contains("invalid_api_key", thread.RunThread(config))
+    End Sub
+End Class
