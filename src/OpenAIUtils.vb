@@ -119,8 +119,8 @@ Public Class OpenAIUtils
 
             ' A store the service reports as not deleted is written out, and the loop moves on to
             ' the next store.
-            If Not deletedResult("deleted") Then
-                Console.WriteLine("Failed to Delete:     " + vectorstore)
+            If Not CBool(deletedResult("deleted")) Then
+                Console.WriteLine("Failed to Delete:     " + vectorstore.ToString())
             End If
         Next
     End Sub

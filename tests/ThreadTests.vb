@@ -59,6 +59,29 @@ Public Class ThreadTests
     End Function
 
     <Fact>
+    Public Sub J5_ClearTheVectorStores_AndReportThoseAlreadyGone()
+        Dim config = OpenAIConfig()
+        Dim fileId = OpenAIUtils.UploadFile(UploadPurposes.assistants, {1, 2, 3}, MediaTypeHeaderValue.Parse("application/pdf"), "plan.pdf", config)
+        Dim thread = LLMThreadBase.GetAIThread(config)
+        Assert.True(thread.AddUserMessage("Lies den Plan.", config, {New AttachmentObject(fileId, {New FileTool(EFileTools.file_search)})}))
+
+        Dim stores As JArray = OpenAIUtils.GetVectorStores(config)
+        Assert.Contains(stores, Function(store) store("name").ToString().Contains(thread.ID))
+        OpenAIUtils.DeleteVectorStores(config, stores)
+        Assert.Empty(OpenAIUtils.GetVectorStores(config))
+
+        Dim output As New IO.StringWriter()
+        Dim console = System.Console.Out
+        System.Console.SetOut(output)
+        Try
+            OpenAIUtils.DeleteVectorStores(config, stores)
+        Finally
+            System.Console.SetOut(console)
+        End Try
+        Assert.Contains("Failed to Delete:     {", output.ToString())
+    End Sub
+
+    <Fact>
     Public Sub WithoutApiKey_TheAddAndTheRunReportFailure()
         Dim config = OpenAIConfig(key:="")
         Dim thread = LLMThreadBase.GetAIThread(config)
