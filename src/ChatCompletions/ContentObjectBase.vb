@@ -5,7 +5,7 @@ Namespace ChatCompletions
     ''' </summary>
     <JsonObject(MemberSerialization.OptIn)>
     Public MustInherit Class ContentObjectBase
-        Protected type As String
+        <JsonProperty> Protected type As String
 
         Public Sub New(type As String)
             Me.type = type

@@ -6,9 +6,9 @@ Namespace ChatCompletions
     <JsonObject(MemberSerialization.OptIn)>
     Public Class GPTChatCompletion
         Inherits ChatCompletionBase
-        Protected model As String
-        Protected messages As List(Of MessageContainer)
-        Protected temperature As Double
+        <JsonProperty> Protected model As String
+        <JsonProperty> Protected messages As List(Of MessageContainer)
+        <JsonProperty> Protected temperature As Double
 
 
         ''' <summary>

@@ -3,7 +3,7 @@ Namespace ChatCompletions
     <JsonObject(MemberSerialization.OptIn)>
     Public Class ImageContentObject
         Inherits ContentObjectBase
-        Protected image_url As ImageContainer
+        <JsonProperty> Protected image_url As ImageContainer
 
 
         ''' <summary>

@@ -2,8 +2,8 @@ Imports Newtonsoft.Json
 Namespace ChatCompletions
     <JsonObject(MemberSerialization.OptIn)>
     Public Class MessageContainer
-        Protected role As String
-        Protected content As List(Of ContentObjectBase)
+        <JsonProperty> Protected role As String
+        <JsonProperty> Protected content As List(Of ContentObjectBase)
 
 
         ''' <summary>

@@ -6,7 +6,7 @@ Namespace ChatCompletions
     <JsonObject(MemberSerialization.OptIn)>
     Public Class TextContentObject
         Inherits ContentObjectBase
-        Protected text As String
+        <JsonProperty> Protected text As String
 
         Public Sub New(text As String)
             MyBase.New("text")
