@@ -58,6 +58,33 @@ Public Class ThreadTests
         Assert.Contains("error", AzureGPTUtils.DeleteFile(fromBytes, azure))
     End Function
 
+    <Theory>
+    <InlineData("OpenAI")>
+    <InlineData("AzureGPT")>
+    Public Sub J4_AttachAnUploadedDocument_TheReplyNamesIt(provider As String)
+        Dim config = If(provider = "OpenAI", OpenAIConfig(), AzureConfig())
+        Dim thread = LLMThreadBase.GetAIThread(config)
+        Dim document As New UploadDocConfig("Mangelbericht.pdf", {37, 80, 68, 70}, "application/pdf", UploadPurposes.assistants)
+        Dim fileId = GeneralUtils.UploadFileAsync(config, document).Result
+        Assert.True(thread.IsDocumentProcessed(fileId, config))
+        Assert.False(thread.IsDocumentProcessed("file-unknown", config))
+
+        Dim tool As New FileTool(FileTypeToAssistantTool.GetFileTool(document.FileName))
+        Assert.True(thread.AddUserMessage("Fasse den Bericht zusammen.", config, {New AttachmentObject(fileId, {tool})}))
+        Assert.Equal("completed", WaitForRunAsync(thread, thread.RunThread(config), config).Result)
+        Assert.Equal("Answer to ""Fasse den Bericht zusammen."", read from Mangelbericht.pdf.", thread.GetMessageByID(thread.GetMessages(config), config))
+    End Sub
+
+    <Fact>
+    Public Sub GetFileTool_GivesTextDocumentsToFileSearch_AndOtherFilesToCodeInterpreter()
+        For Each name In {"a.pdf", "b.DOCX", "c.txt", "d.md", "e.html", "f.json", "g.pptx", "h.doc"}
+            Assert.Equal(EFileTools.file_search, FileTypeToAssistantTool.GetFileTool(name))
+        Next
+        For Each name In {"a.csv", "b.xlsx", "c.png", "pdf"}
+            Assert.Equal(EFileTools.code_interpreter, FileTypeToAssistantTool.GetFileTool(name))
+        Next
+    End Sub
+
     <Fact>
     Public Sub J5_ClearTheVectorStores_AndReportThoseAlreadyGone()
         Dim config = OpenAIConfig()

@@ -106,10 +106,7 @@ Namespace Threads
                                    Return IsDocumentProcessedAsync(fileid, llmConfig)
                                End Function)
             If res.Wait(llmConfig.TimeOut) Then
-                ' Only completion within llmConfig.TimeOut is checked here; the Boolean from
-                ' IsDocumentProcessedAsync is never read, so any call that finishes in time counts
-                ' as processed.
-                Return True
+                Return res.Result
             Else
                 ' If the timeout occurs, handle accordingly (e.g., return null or throw an exception)
                 Return False
@@ -213,7 +210,7 @@ Namespace Threads
 
             LogHandler.LogInfo(GetType(AzureGPTThread), "Polling Document: " + response.Content.ReadAsStringAsync().Result)
 
-            Return True
+            Return JsonConvert.DeserializeObject(Await response.Content.ReadAsStringAsync())("status") = "processed"
 
         End Function
 

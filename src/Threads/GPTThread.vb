@@ -121,7 +121,7 @@ Namespace Threads
 
             Dim _task = Task.Run(Function() IsDocumentProcessedAsync(fileid, llmConfig))
             If _task.Wait(llmConfig.TimeOut) Then
-                Return True
+                Return _task.Result
             Else
                 Return False
             End If
@@ -205,7 +205,7 @@ Namespace Threads
 
             LogHandler.LogInfo(GetType(AzureGPTThread), "Polling Document: " & response.Content.ReadAsStringAsync().Result)
 
-            Return True
+            Return JsonConvert.DeserializeObject(Await response.Content.ReadAsStringAsync())("status") = "processed"
 
         End Function
 
