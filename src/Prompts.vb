@@ -174,11 +174,12 @@ Public Class Prompts
 
     End Function
 
-    Shared Function DeleteAssign(ds As TORTERIODataSource, promptID As String, assignValue As String)
+    Shared Function DeleteAssign(ds As TORTERIODataSource, promptID As String, assignType As TypeKeys, assignValue As String)
         Dim query = "DELETE FROM T_AI_Prompts_Assign WHERE PromptID = @PromptID AND ASSIGN_VALUE = @ASSIGN_VALUE AND ASSIGN_TYPE = @ASSIGN_TYPE"
         ds.RunQuery(query, {
             ds.GetNewParameter("@PromptID", promptID),
-            ds.GetNewParameter("@ASSIGN_VALUE", assignValue)
+            ds.GetNewParameter("@ASSIGN_VALUE", assignValue),
+            ds.GetNewParameter("@ASSIGN_TYPE", assignType.ToString())
         })
     End Function
 End Class

@@ -26,9 +26,9 @@ Public Module TestSetup
     End Function
 
     ''' <summary>Runs SQL that a test writes its own rows with; the values go in as @p0, @p1, ...</summary>
-    Public Sub Execute(sql As String, ParamArray values() As Object)
-        Data.RunQuery(sql, values.Select(Function(v, i) Data.GetNewParameter("@p" & i, v)).ToArray())
-    End Sub
+    Public Function Query(sql As String, ParamArray values() As Object) As DataTable
+        Return Data.RunQuery(sql, values.Select(Function(v, i) Data.GetNewParameter("@p" & i, v)).ToArray())
+    End Function
 
     Public Function NewId() As String
         Return Guid.NewGuid().ToString()
