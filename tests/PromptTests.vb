@@ -55,6 +55,6 @@ Public Class PromptTests
         Prompts.DeleteAssign(Data, promptId, Prompts.TypeKeys.Modul, "WebPlan")
 
         Dim left = Query("SELECT PromptID, ASSIGN_TYPE, ASSIGN_VALUE FROM T_AI_Prompts_ASSIGN WHERE PromptID IN (@p0, @p1)", promptId, otherId)
-        Assert.Equal({$"{promptId}|Bereich|Mangel", $"{promptId}|Bereich|WebPlan", $"{otherId}|Modul|WebPlan"}, Rows(left).OrderBy(Function(row) row).ToArray())
+        Assert.Equal({$"{promptId}|Bereich|Mangel", $"{promptId}|Bereich|WebPlan", $"{otherId}|Modul|WebPlan"}.OrderBy(Function(row) row), Rows(left).OrderBy(Function(row) row))
     End Sub
 End Class
