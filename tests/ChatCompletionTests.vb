@@ -1,6 +1,3 @@
-Imports System.Net.Http
-Imports Newtonsoft.Json
-
 Public Class ChatCompletionTests
     <Theory>
     <InlineData("OpenAI")>

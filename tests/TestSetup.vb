@@ -1,5 +1,3 @@
-Imports Npgsql
-
 ''' <summary>
 ''' What the tests share: a database of their own, made from src/Schema.sql on the local PostgreSQL
 ''' (LLMCONNECTOR_DB, with a local default), and configs for the LLM service stand-in.

@@ -1,5 +1,3 @@
-Imports System.Net.Http.Headers
-
 Public Class ThreadTests
     <Fact>
     Public Sub J1_OpenAIConversation_ReadsTheReplyBack()
