@@ -23,7 +23,7 @@ Public Class GeneralAIConsts
     ''' <summary>
     ''' Callers replace $RunID$ with the run identifier.
     ''' </summary>
-    Public Const AI_ThreadFailException As String = "{""error"":""Thread Failed to Run ID: $RunID$}"
+    Public Const AI_ThreadFailException As String = "{""error"":""Thread Failed to Run ID: $RunID$""}"
     Public Const AI_NoMessages As String = "{""error"":""No MessageIds Found""}"
     Public Const AI_OperationCanceledException As String = "{""error"":""Operation Canceled""}"
     Public Enum Errors
