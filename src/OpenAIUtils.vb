@@ -123,6 +123,7 @@ Public Class OpenAIUtils
                 Console.WriteLine("Failed to Delete:     " + vectorstore.ToString())
             End If
         Next
+        client.Dispose()
     End Sub
 
     ''' <summary>

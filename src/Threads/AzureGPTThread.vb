@@ -209,16 +209,17 @@ Namespace Threads
             Dim response As HttpResponseMessage = Await httpClient.GetAsync(llmConfig.EndPoint + $"files/{"{file_id}"}".Replace("{file_id}", fileid) + $"?api-version=2024-07-01-preview")
 
             LogHandler.LogInfo(GetType(AzureGPTThread), "Polling Document: " + response.Content.ReadAsStringAsync().Result)
+            httpClient.Dispose()
 
             Return JsonConvert.DeserializeObject(Await response.Content.ReadAsStringAsync())("status") = "processed"
 
         End Function
 
         Public Shared Async Function GetThreadAsync(llmConfig As LLMConfig) As Task(Of AzureGPTThread)
-            Dim httpClient = GeneralUtils.GetHttpClient(llmConfig)
-
             ' Without an endpoint no request is sent.
             If llmConfig.EndPoint Is Nothing Then Return Nothing
+
+            Dim httpClient = GeneralUtils.GetHttpClient(llmConfig)
 
             Dim response As HttpResponseMessage = Await httpClient.PostAsync(GetThreadEndpointURL(llmConfig.EndPoint), New StringContent(""))
 

@@ -204,6 +204,7 @@ Namespace Threads
             Dim response As HttpResponseMessage = Await clientinstance.GetAsync("https://api.openai.com/v1/files/{file_id}".Replace("{file_id}", fileid))
 
             LogHandler.LogInfo(GetType(AzureGPTThread), "Polling Document: " & response.Content.ReadAsStringAsync().Result)
+            clientinstance.Dispose()
 
             Return JsonConvert.DeserializeObject(Await response.Content.ReadAsStringAsync())("status") = "processed"
 
