@@ -187,9 +187,8 @@ Namespace Threads
 
             Dim json = JsonConvert.DeserializeObject(responseContent)
 
-            ' The Nothing check below only catches a missing "value". A missing "content", empty
-            ' array or missing "text" throws before it is reached.
-            Dim content = json("content")(0)("text")("value")
+            ' An error body, an empty "content" or a content that is not text gives No_Response.
+            Dim content = json.SelectToken("content[0].text.value")
 
             If content Is Nothing Then
                 Return GeneralAIConsts.Errors.No_Response.ToString

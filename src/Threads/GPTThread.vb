@@ -174,9 +174,8 @@ Namespace Threads
 
             Dim _txt As Object
 
-            ' The chained lookups fail earlier if content is empty or text is missing. Only an
-            ' absent value reaches the Nothing check below.
-            _txt = responseJson("content")(0)("text")("value")
+            ' An error body, an empty content or a content that is not text gives No_Response.
+            _txt = responseJson.SelectToken("content[0].text.value")
 
             If _txt Is Nothing Then
                 Return GeneralAIConsts.Errors.No_Response.ToString
