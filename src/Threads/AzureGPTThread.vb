@@ -263,10 +263,6 @@ Namespace Threads
 
             Dim json = JsonConvert.DeserializeObject(responseContent)
 
-            ' The id is added before the error check, so a failed post still adds an entry,
-            ' possibly Nothing, to pMessages.
-            Me.pMessages.Add(json("id"))
-
             ' Return the response content
             If json.ContainsKey("error") Then
                 LogHandler.LogError(GetType(GPTThread), "Error Adding a message to the Thread:" + vbCrLf +
@@ -275,6 +271,8 @@ Namespace Threads
                                       "Error:" + vbTab + json("error").ToString)
                 Return False
             End If
+
+            Me.pMessages.Add(json("id"))
 
             Return True
         End Function

@@ -258,8 +258,6 @@ Namespace Threads
 
             Dim responseObject = JsonConvert.DeserializeObject(responseString)
 
-            pMessages.Add(responseObject("id"))
-
             If responseObject.ContainsKey("error") Then
                 LogHandler.LogError(GetType(GPTThread), "Error Adding a message to the Thread:" &
                                 vbCrLf & "DEBUGINFO: " &
@@ -267,6 +265,8 @@ Namespace Threads
                                 vbCrLf & "Error:" & vbTab & responseObject("error").ToString)
                 Return False
             End If
+
+            pMessages.Add(responseObject("id"))
 
             Return True
 
