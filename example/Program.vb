@@ -7,6 +7,10 @@ Module Program
         End If
         Dim config = LLMConfig.CreateLLMConfig(args(0), args(1), args(2), args(3), 60000, args(4))
         Dim thread = LLMThreadBase.GetAIThread(config)
+        If thread Is Nothing Then
+            Console.Error.WriteLine("The service made no thread.")
+            Return 1
+        End If
 
         Dim attachments As AttachmentObject() = Nothing
         If args.Length > 6 Then

@@ -107,9 +107,10 @@ Public Class ThreadTests
     End Sub
 
     <Fact>
-    Public Sub WithoutApiKey_TheAddAndTheRunReportFailure()
+    Public Sub WithoutApiKey_NoThreadIsMade_AndTheAddAndTheRunReportFailure()
         Dim config = OpenAIConfig(key:="")
-        Dim thread = LLMThreadBase.GetAIThread(config)
+        Assert.Null(LLMThreadBase.GetAIThread(config))
+        Dim thread = LLMThreadBase.GetAIThread(OpenAIConfig())
 
         Assert.False(thread.AddUserMessage("Hallo?", config))
         Assert.Contains("invalid_api_key", thread.RunThread(config))

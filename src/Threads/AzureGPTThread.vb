@@ -21,8 +21,8 @@ Namespace Threads
             Dim res = Task.Run(Function()
                                    Return GetThreadAsync(llmConfig)
                                End Function)
-            ' A timed-out Wait does not cancel the request. Nothing is returned both here and when
-            ' no endpoint is configured.
+            ' A timed-out Wait does not cancel the request. Nothing is returned here, when no
+            ' endpoint is configured and when the service answers with an error.
             If res.Wait(llmConfig.TimeOut) Then
                 Return res.Result
             Else
@@ -228,11 +228,11 @@ Namespace Threads
             ' Close the HttpClient
             httpClient.Dispose()
 
-            ' A response without "id", such as an error body, leaves ID as Nothing and yields a
-            ' thread URL with an empty id.
+            ' A response without "id", such as an error body, gives Nothing, as a timeout does.
             Dim thread = New AzureGPTThread With {
                 .ID = JsonConvert.DeserializeObject(responseContent)("id")
             }
+            If thread.ID Is Nothing Then Return Nothing
 
             ' pThreadURI holds the messages URL without the api-version query; every caller
             ' appends it, and GetMessageByIDAsync inserts "/" plus the message id first.

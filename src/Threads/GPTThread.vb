@@ -229,6 +229,8 @@ Namespace Threads
             Dim newthread = New GPTThread
 
             newthread.ID = JsonConvert.DeserializeObject(responseString)("id")
+            ' An error body has no id: the caller gets Nothing, as on a timeout.
+            If newthread.ID Is Nothing Then Return Nothing
             ' Every message call on this thread uses this URI, so it has to be set as soon as the
             ' ID is known.
             newthread.pThreadURI = "https://api.openai.com/v1/threads/{thread_id}/messages".Replace("{thread_id}", newthread.ID)

@@ -58,7 +58,7 @@ Public MustInherit Class LLMThreadBase
             Case GeneralAIConsts.Provider.OpenAI
                 Return Await GPTThread.GetThreadAsync(llmConfig)
             ' An unsupported provider yields Nothing, so a Nothing from GetAIThread can mean
-            ' either an unknown provider or a timeout.
+            ' an unknown provider, a timeout or a service error.
             Case Else
                 Return Nothing
         End Select
