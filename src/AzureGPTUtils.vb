@@ -60,7 +60,7 @@ Public Class AzureGPTUtils
         ' give up first.
         client.Timeout = TimeSpan.FromMilliseconds(120000)  ' Set with appropriate timeout for the file size
         ' EndPoint must end with a slash, since the path is appended directly.
-        Dim response As Http.HttpResponseMessage = Await client.PostAsync(llmConfig.EndPoint + "files?api-version=2024-07-01-preview", multipartFormData)
+        Dim response As Http.HttpResponseMessage = Await client.PostAsync(llmConfig.EndPoint + AzureAIConsts.FileEndpoint + AzureAIConsts.ApiVersion, multipartFormData)
 
         Dim responseContent As String = Await response.Content.ReadAsStringAsync()
         client.Dispose()
@@ -74,7 +74,7 @@ Public Class AzureGPTUtils
         Dim client As Http.HttpClient = GeneralUtils.GetHttpClient(llmConfig)
         ' For id "abc" this gives EndPoint & "files/abc?api-version=2024-07-01-preview"; the id is
         ' not URL-encoded.
-        Dim postUrl As String = llmConfig.EndPoint + "files/{file_id}".Replace("{file_id}", fileId) + "?api-version=2024-07-01-preview"
+        Dim postUrl As String = llmConfig.EndPoint + AzureAIConsts.FileActionEndpoint.Replace("{file_id}", fileId) + AzureAIConsts.ApiVersion
         Dim response As System.Net.Http.HttpResponseMessage = Await client.DeleteAsync(postUrl)
         Dim responseBody As String = Await response.Content.ReadAsStringAsync()
         client.Dispose()

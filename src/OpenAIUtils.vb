@@ -79,7 +79,7 @@ Public Class OpenAIUtils
 
         Dim getStoresTask As Task(Of String) = Task.Run(
             Async Function() As Task(Of String)
-                Dim response As HttpResponseMessage = Await client.GetAsync("https://api.openai.com/v1/vector_stores")
+                Dim response As HttpResponseMessage = Await client.GetAsync(OpenAIConsts.VectorStoreEndpoint)
                 Dim responseBody As String = Await response.Content.ReadAsStringAsync()
                 client.Dispose()
                 Return responseBody
@@ -109,7 +109,7 @@ Public Class OpenAIUtils
 
             Dim deleteStoreTask As Task(Of String) = Task.Run(
             Async Function() As Task(Of String)
-                Dim response As HttpResponseMessage = Await client.DeleteAsync("https://api.openai.com/v1/vector_stores" & $"/{vectorstore("id")}")
+                Dim response As HttpResponseMessage = Await client.DeleteAsync(OpenAIConsts.VectorStoreEndpoint & $"/{vectorstore("id")}")
                 Dim responseBody As String = Await response.Content.ReadAsStringAsync()
 
                 Return responseBody
@@ -174,7 +174,7 @@ Public Class OpenAIUtils
         ' blocking wrappers, and whichever runs out first applies.
         client.Timeout = TimeSpan.FromMilliseconds(120000)
 
-        Dim response As HttpResponseMessage = Await client.PostAsync("https://api.openai.com/v1/files", formData)
+        Dim response As HttpResponseMessage = Await client.PostAsync(OpenAIConsts.FileEndpoint, formData)
         Dim responseBody As String = Await response.Content.ReadAsStringAsync()
         client.Dispose()
 
@@ -192,7 +192,7 @@ Public Class OpenAIUtils
         Dim client As HttpClient = GeneralUtils.GetOpenAIHttpClient(llmConfig)
         ' The fileId is placed straight into the URL path. The raw response body is returned
         ' without being parsed.
-        Dim response As HttpResponseMessage = Await client.DeleteAsync("https://api.openai.com/v1/files/{file_id}".Replace("{file_id}", fileId))
+        Dim response As HttpResponseMessage = Await client.DeleteAsync(OpenAIConsts.FileActionEndpoint.Replace("{file_id}", fileId))
         Dim responseBody As String = Await response.Content.ReadAsStringAsync()
         client.Dispose()
 

@@ -60,10 +60,9 @@ Namespace ChatCompletions
 
         Public Overrides Function GetChatCompletionEndpoint(llmconfig As LLMConfig) As String
 #Disable Warning BC42016 ' Implizite Konvertierung von "String" in "String()".
-            ' The config EndPoint must end with "/". These literals repeat
-            ' ChatCompletionsEndPointPath and ApiVersion and must be kept in step. ModelName comes
-            ' from the config, not from SetModel.
-            Return llmconfig.EndPoint + "deployments/{model_name}/chat/completions".Replace("{model_name}", llmconfig.ModelName) + "?api-version=2024-07-01-preview"
+            ' The config EndPoint must end with "/". ModelName comes from the config, not from
+            ' SetModel.
+            Return llmconfig.EndPoint + AzureAIConsts.ChatCompletionsEndPointPath.Replace("{model_name}", llmconfig.ModelName) + AzureAIConsts.ApiVersion
 #Enable Warning BC42016 ' Implizite Konvertierung von "String" in "String()".
         End Function
 

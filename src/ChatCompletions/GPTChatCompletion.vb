@@ -61,7 +61,7 @@ Namespace ChatCompletions
         Public Overrides Function GetChatCompletionEndpoint(llmconfig As LLMConfig) As String
 #Disable Warning BC42016 ' Implizite Konvertierung von "String" in "String()".
             ' Always the public OpenAI URL; nothing in llmconfig is used.
-            Return "https://api.openai.com/v1/chat/completions"
+            Return OpenAIConsts.ChatCompletionsEndPoint
 #Enable Warning BC42016 ' Implizite Konvertierung von "String" in "String()".
         End Function
 

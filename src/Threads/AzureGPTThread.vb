@@ -130,24 +130,23 @@ Namespace Threads
         End Function
 
         Public Shared Function GetMessageEndpointURL(ByVal uri As String, id As String) As String
-            ' The interpolation yields the literal "{thread_id}", which Replace then fills.
-            ' Replace applies only to this fragment, not to uri. For example, uri "base/" and id
+            ' Replace applies only to the path, not to uri. For example, uri "base/" and id
             ' "t1" give "base/threads/t1/messages?api-version=2024-07-01-preview". uri must end
             ' with "/".
-            Return uri + $"threads/{"{thread_id}"}/messages".Replace("{thread_id}", id) + $"?api-version=2024-07-01-preview"
+            Return uri + AzureAIConsts.MessageEndpointPath.Replace("{thread_id}", id) + AzureAIConsts.ApiVersion
         End Function
 
 
         Public Shared Function GetThreadRunEndpointURL(ByVal uri As String, id As String) As String
-            Return uri + $"threads/{"{thread_id}"}/runs".Replace("{thread_id}", id) + $"?api-version=2024-07-01-preview"
+            Return uri + AzureAIConsts.ThreadRunEndpointPath.Replace("{thread_id}", id) + AzureAIConsts.ApiVersion
         End Function
 
         Public Shared Function GetThreadEndpointURL(ByVal uri As String) As String
-            Return uri + $"threads?api-version=2024-07-01-preview"
+            Return uri + AzureAIConsts.ThreadEndpointPath + AzureAIConsts.ApiVersion
         End Function
 
         Public Shared Function GetThreadResultEndpointURL(ByVal uri As String, threadID As String, runID As String) As String
-            Return uri + $"threads/{"{thread_id}"}/runs/{"{run_id}"}".Replace("{thread_id}", threadID).Replace("{run_id}", runID) + $"?api-version=2024-07-01-preview"
+            Return uri + AzureAIConsts.ThreadRunResultEndpointPath.Replace("{thread_id}", threadID).Replace("{run_id}", runID) + AzureAIConsts.ApiVersion
         End Function
 
         Public Overrides Async Function GetMessagesAsync(llmConfig As LLMConfig) As Task(Of String)
@@ -155,7 +154,7 @@ Namespace Threads
             Dim httpClient = GeneralUtils.GetHttpClient(llmConfig)
 
             ' Send the GET request
-            Dim response As HttpResponseMessage = Await httpClient.GetAsync(pThreadURI + "?api-version=2024-07-01-preview")
+            Dim response As HttpResponseMessage = Await httpClient.GetAsync(pThreadURI + AzureAIConsts.ApiVersion)
 
             ' Read the response content as a string
             Dim responseContent As String = Await response.Content.ReadAsStringAsync()
@@ -177,7 +176,7 @@ Namespace Threads
         Public Overrides Async Function GetMessageByIDAsync(messageid As String, llmConfig As LLMConfig) As Task(Of String)
             Dim httpClient = GeneralUtils.GetHttpClient(llmConfig)
 
-            Dim response As HttpResponseMessage = Await httpClient.GetAsync(pThreadURI + "/" + messageid + "?api-version=2024-07-01-preview")
+            Dim response As HttpResponseMessage = Await httpClient.GetAsync(pThreadURI + "/" + messageid + AzureAIConsts.ApiVersion)
 
             ' Read the response content as a string
             Dim responseContent As String = Await response.Content.ReadAsStringAsync()
@@ -205,7 +204,7 @@ Namespace Threads
             ' discarded.
             httpClient.Timeout = TimeSpan.FromMilliseconds(120000)
 
-            Dim response As HttpResponseMessage = Await httpClient.GetAsync(llmConfig.EndPoint + $"files/{"{file_id}"}".Replace("{file_id}", fileid) + $"?api-version=2024-07-01-preview")
+            Dim response As HttpResponseMessage = Await httpClient.GetAsync(llmConfig.EndPoint + AzureAIConsts.FileActionEndpoint.Replace("{file_id}", fileid) + AzureAIConsts.ApiVersion)
 
             LogHandler.LogInfo(GetType(AzureGPTThread), "Polling Document: " + response.Content.ReadAsStringAsync().Result)
             httpClient.Dispose()
@@ -236,7 +235,7 @@ Namespace Threads
 
             ' pThreadURI holds the messages URL without the api-version query; every caller
             ' appends it, and GetMessageByIDAsync inserts "/" plus the message id first.
-            thread.pThreadURI = llmConfig.EndPoint + $"threads/{"{thread_id}"}/messages".Replace("{thread_id}", thread.ID)
+            thread.pThreadURI = llmConfig.EndPoint + AzureAIConsts.MessageEndpointPath.Replace("{thread_id}", thread.ID)
 
             thread.pMessages = New List(Of String)
 
@@ -253,7 +252,7 @@ Namespace Threads
             Dim content As New StringContent(jsonPayload, Encoding.UTF8, "application/json")
 
             ' Send the POST request
-            Dim response As HttpResponseMessage = Await httpClient.PostAsync(Me.pThreadURI + "?api-version=2024-07-01-preview", content)
+            Dim response As HttpResponseMessage = Await httpClient.PostAsync(Me.pThreadURI + AzureAIConsts.ApiVersion, content)
 
             ' Read the response content as a string
             Dim responseContent As String = Await response.Content.ReadAsStringAsync()

@@ -200,7 +200,7 @@ Namespace Threads
             clientinstance.Timeout = TimeSpan.FromMinutes(2)
 
             ' Send GET request
-            Dim response As HttpResponseMessage = Await clientinstance.GetAsync("https://api.openai.com/v1/files/{file_id}".Replace("{file_id}", fileid))
+            Dim response As HttpResponseMessage = Await clientinstance.GetAsync(OpenAIConsts.FileActionEndpoint.Replace("{file_id}", fileid))
 
             LogHandler.LogInfo(GetType(AzureGPTThread), "Polling Document: " & response.Content.ReadAsStringAsync().Result)
             clientinstance.Dispose()
@@ -217,7 +217,7 @@ Namespace Threads
 
             ' This overwrites EndPoint on the caller's config object, so anything sharing that
             ' config sees the threads endpoint afterwards.
-            llmConfig.EndPoint = "https://api.openai.com/v1/threads"
+            llmConfig.EndPoint = OpenAIConsts.ThreadEndpoint
 
             ' Post Content to the API
             Dim response As HttpResponseMessage = Await httpClient.PostAsync(llmConfig.EndPoint, New StringContent(""))
@@ -233,7 +233,7 @@ Namespace Threads
             If newthread.ID Is Nothing Then Return Nothing
             ' Every message call on this thread uses this URI, so it has to be set as soon as the
             ' ID is known.
-            newthread.pThreadURI = "https://api.openai.com/v1/threads/{thread_id}/messages".Replace("{thread_id}", newthread.ID)
+            newthread.pThreadURI = OpenAIConsts.MessageEndpoint.Replace("{thread_id}", newthread.ID)
             ' The list must exist before AddMessage runs, since that method appends to it.
             newthread.pMessages = New List(Of String)
 
@@ -284,7 +284,7 @@ Namespace Threads
             Dim _messageContent = New StringContent(_messageJson, Text.Encoding.UTF8, "application/json")
             ' The run is started for the assistant named in the config, on the thread identified
             ' by ID.
-            Dim runurl = "https://api.openai.com/v1/threads/{thread_id}/runs".Replace("{thread_id}", ID)
+            Dim runurl = OpenAIConsts.ThreadRunEndpoint.Replace("{thread_id}", ID)
 
             ' Send the POST request
             Dim response As HttpResponseMessage = Await httpClient.PostAsync(runurl, _messageContent)
@@ -315,7 +315,7 @@ Namespace Threads
             Dim httpClient = GeneralUtils.GetOpenAIHttpClient(llmConfig)
             ' Both IDs are placed directly into the path. An empty run ID yields the runs
             ' collection URL rather than a single run.
-            Dim _threadurl = "https://api.openai.com/v1/threads/{thread_id}/runs/{run_id}".Replace("{thread_id}", Me.ID).Replace("{run_id}", runID)
+            Dim _threadurl = OpenAIConsts.ThreadRunResultEndpoint.Replace("{thread_id}", Me.ID).Replace("{run_id}", runID)
 
             Dim response As HttpResponseMessage = Await httpClient.GetAsync(_threadurl)
 
