@@ -49,7 +49,7 @@ Public Class GeneralUtils
         If TypeOf outputObj Is JArray Then
             Return (outputObj, True)
         ElseIf TypeOf outputObj Is JObject Then
-            If CBool(outputObj.ContainsKey("dokumente")) AndAlso TypeOf outputObj("dokumente") Is JArray Then
+            If outputObj.ContainsKey("dokumente") AndAlso TypeOf outputObj("dokumente") Is JArray Then
                 Return (outputObj("dokumente"), True)
             Else
                 Dim array As New JArray
@@ -118,18 +118,15 @@ Public Class GeneralUtils
 
         Select Case llmconfig.Provider
             Case GeneralAIConsts.Provider.AzureGPT
-                Dim fileres = Await AzureGPTUtils.UploadFileAsync(doc.Purpose,
-                                                                  doc.FileData,
-                                                                  Net.Http.Headers.MediaTypeHeaderValue.Parse(doc.MediaType),
-                                                                  doc.FileName, llmconfig)
-                Return fileres
+                Return Await AzureGPTUtils.UploadFileAsync(doc.Purpose,
+                                                           doc.FileData,
+                                                           Net.Http.Headers.MediaTypeHeaderValue.Parse(doc.MediaType),
+                                                           doc.FileName, llmconfig)
             Case GeneralAIConsts.Provider.OpenAI
-                Dim fileres = Await OpenAIUtils.UploadFileAsync(doc.Purpose,
-                                                                doc.FileData,
-                                                                Net.Http.Headers.MediaTypeHeaderValue.Parse(doc.MediaType),
-                                                                doc.FileName, llmconfig)
-
-                Return fileres
+                Return Await OpenAIUtils.UploadFileAsync(doc.Purpose,
+                                                         doc.FileData,
+                                                         Net.Http.Headers.MediaTypeHeaderValue.Parse(doc.MediaType),
+                                                         doc.FileName, llmconfig)
             Case Else
         End Select
 
@@ -141,12 +138,9 @@ Public Class GeneralUtils
 
         Select Case llmconfig.Provider
             Case GeneralAIConsts.Provider.AzureGPT
-                Dim res = Await AzureGPTUtils.DeleteFileAsync(fileId, llmconfig)
-                Return res
+                Return Await AzureGPTUtils.DeleteFileAsync(fileId, llmconfig)
             Case GeneralAIConsts.Provider.OpenAI
-                Dim res = Await OpenAIUtils.DeleteFileAsync(fileId, llmconfig)
-
-                Return res
+                Return Await OpenAIUtils.DeleteFileAsync(fileId, llmconfig)
             Case Else
         End Select
 

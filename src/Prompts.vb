@@ -166,8 +166,7 @@ Public Class Prompts
         Dim dt = ds.RunQuery(Query, {ds.GetNewParameter("@key", displaykey)})
         ' Only the first match is used; no match gives "".
         If dt?.Rows.Count > 0 Then
-            Dim doc As String = dt.Rows(0)("Prompt").ToString
-            Return doc
+            Return dt.Rows(0)("Prompt").ToString
         Else
             Return ""
         End If

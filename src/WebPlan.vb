@@ -76,7 +76,7 @@ Public Class WebPlan
         Dim query As String = "select ID from BGH.RG_LOOKUP where Bereich = 'BauDokuMangel' and SUBBEREICH = @subid and VALUE_STR = @value Order By Sort, Value_STR"
         LogHandler.LogInfo(GetType(ChatCompletions.ChatCompletionBase), "Prompt Output: " & llmResponse)
         ' The response must be a JSON object. Key lookups below are case-sensitive.
-        Dim outputJson As JObject = DirectCast(JsonConvert.DeserializeObject(llmResponse), JObject)
+        Dim outputJson As JObject = JsonConvert.DeserializeObject(llmResponse)
 
         Dim placeHolders As New Dictionary(Of String, String)
         placeHolders.Add("Gewerk", "Gewerke")

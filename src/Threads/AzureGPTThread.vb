@@ -169,7 +169,7 @@ Namespace Threads
 
             ' Only the id of the first entry in "data" is returned. An empty array throws here,
             ' and the blocking wrapper rethrows it from res.Result as an AggregateException.
-            Return CStr(jsonObjects(0)("id"))
+            Return jsonObjects(0)("id")
 
         End Function
 
@@ -193,7 +193,7 @@ Namespace Threads
                 Return GeneralAIConsts.Errors.No_Response.ToString
             End If
 
-            Return CStr(content)
+            Return content
         End Function
 
         Public Overrides Async Function IsDocumentProcessedAsync(fileid As String, llmConfig As LLMConfig) As Task(Of Boolean)
@@ -279,10 +279,7 @@ Namespace Threads
         Public Overrides Async Function RunThreadAsync(llmConfig As LLMConfig) As Task(Of String)
             Dim httpClient = GeneralUtils.GetHttpClient(llmConfig)
 
-            Dim ass = New Assistant(llmConfig.AssistantID)
-            Dim modelname = llmConfig.ModelName
-
-            Dim newRun = New ThreadRunObject(ass.assistant_id, modelname)
+            Dim newRun = New ThreadRunObject(llmConfig.AssistantID, llmConfig.ModelName)
 
             ' Serialize the ThreadRunObject to JSON
             Dim jsonPayload As String = JsonConvert.SerializeObject(newRun)

@@ -325,9 +325,7 @@ Namespace Threads
             httpClient.Dispose()
 
             ' A response with no status field yields Nothing here.
-            Dim responseObject = JsonConvert.DeserializeObject(responseString)("status")
-
-            Return responseObject
+            Return JsonConvert.DeserializeObject(responseString)("status")
 
         End Function
 
