@@ -86,11 +86,11 @@ Public Class OpenAIUtils
             End Function)
 
         ' Result blocks with no time limit, unlike the upload and delete wrappers.
-        Dim serialized_result As Object = JsonConvert.DeserializeObject(getStoresTask.Result)
+        Dim deserializedResult As Object = JsonConvert.DeserializeObject(getStoresTask.Result)
 
         ' Only the "data" element of the response is returned, and it is meant as the input of
         ' DeleteVectorStores.
-        Return serialized_result("data")
+        Return deserializedResult("data")
     End Function
 
     ''' <summary>

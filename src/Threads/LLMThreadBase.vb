@@ -40,11 +40,11 @@ Public MustInherit Class LLMThreadBase
         ' on the caller's synchronization context. On timeout the task is not cancelled and keeps
         ' running, and its result is discarded. If the task faults, Wait throws an
         ' AggregateException instead of returning Nothing.
-        Dim match = Task.Run(Function() GetAIThreadAsync(llmConfig))
+        Dim getThreadTask = Task.Run(Function() GetAIThreadAsync(llmConfig))
         ' Wait for the task to complete or time out.
-        If match.Wait(llmConfig.TimeOut) Then
+        If getThreadTask.Wait(llmConfig.TimeOut) Then
             ' The task completed within the timeout.
-            Return match.Result
+            Return getThreadTask.Result
         Else
             ' The task did not complete within the timeout.
             Return Nothing
@@ -73,11 +73,11 @@ Public MustInherit Class LLMThreadBase
     Public Function AddUserMessage(content As String, llmConfig As LLMConfig, Optional attachment() As AttachmentObject = Nothing) As Boolean
         ' Unlike GetAIThread and AddSystemMessage, this waits a fixed 15000 ms (15 s) and ignores
         ' llmConfig.TimeOut.
-        Dim match = Task.Run(Function() AddUserMessageAsync(content, llmConfig, attachment))
+        Dim addMessageTask = Task.Run(Function() AddUserMessageAsync(content, llmConfig, attachment))
         ' Wait for the task to complete or time out.
-        If match.Wait(15000) Then
+        If addMessageTask.Wait(15000) Then
             ' The task completed within the timeout.
-            Return match.Result
+            Return addMessageTask.Result
         Else
             ' The task did not complete within the timeout.
             Return False
@@ -87,11 +87,11 @@ Public MustInherit Class LLMThreadBase
     Public Function AddSystemMessage(content As String, llmConfig As LLMConfig, Optional attachment() As AttachmentObject = Nothing) As Boolean
         ' A timeout returns False, the same as a rejected add, so callers cannot tell the two
         ' cases apart.
-        Dim match = Task.Run(Function() AddSystemMessageAsync(content, llmConfig, attachment))
+        Dim addMessageTask = Task.Run(Function() AddSystemMessageAsync(content, llmConfig, attachment))
         ' Wait for the task to complete or time out.
-        If match.Wait(llmConfig.TimeOut) Then
+        If addMessageTask.Wait(llmConfig.TimeOut) Then
             ' The task completed within the timeout.
-            Return match.Result
+            Return addMessageTask.Result
         Else
             ' The task did not complete within the timeout.
             Return False
